@@ -13,11 +13,13 @@ Public Module Commands
     ''' <summary>Pause between two rounds of asking the time servers.</summary>
     Private ReadOnly StartupRetryDelay As TimeSpan = TimeSpan.FromSeconds(15)
 
-    ''' <summary>The servers asked, in order, until one gives a valid answer.</summary>
+    ''' <summary>The servers asked, in order, until one gives a valid answer. SYNCTIME_SERVERS, a
+    ''' comma-separated list, replaces them when it is set.</summary>
     Private ReadOnly Servers() As String =
+       If(Environment.GetEnvironmentVariable("SYNCTIME_SERVERS")?.Split(","c),
        {"pool.ntp.org", "time.cloudflare.com", "time.google.com",
         "time.windows.com", "time.nist.gov", "time.apple.com",
-        "162.159.200.1", "216.239.35.0", "129.6.15.28"}
+        "162.159.200.1", "216.239.35.0", "129.6.15.28"})
 
     ''' <summary>The version number with three parts; the revision stays hidden.</summary>
     Public ReadOnly Property AppVersion() As String

@@ -268,7 +268,7 @@ Public Module TerminalUi
 
     Private Sub ShowText(title As String, lines As String())
         Dim window As New TextWindow With {.Title = title}
-        For Each line In lines
+        For Each line As String In lines
             window.Add(New OutputRecord With {.Kind = OutputKind.Text, .Value = line})
         Next
         activeWindow = window
@@ -437,7 +437,7 @@ Public Module TerminalUi
         DrawWindowFrame(x, y, width, height, "Sync Time on Startup")
         Dim row = y + 1
         If showLogo Then
-            For Each line In LogoRows
+            For Each line As String In LogoRows
                 scr.PutText(x + (width - line.Length) \ 2, row, line, &H1B)
                 row += 1
             Next
@@ -524,7 +524,7 @@ Public Module TerminalUi
         ' Re-clamp Top after a resize or rewrap changed the line count or page size.
         window.ScrollTo(window.Top)
         DrawWindowFrame(x, y, width, height, window.Title)
-        For row = 0 To window.VisibleRows - 1
+        For row As Integer = 0 To window.VisibleRows - 1
             If window.Top + row >= lines.Count Then Exit For
             scr.PutColoredText(x + 2, y + 1 + row, lines(window.Top + row), &H1F, width - 4)
         Next

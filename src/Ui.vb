@@ -104,7 +104,7 @@ Public Module Ui
 		If framed Then
 			Section(title)
 		End If
-		For Each text In lines
+		For Each text As String In lines
 			If framed Then
 				Note(text)
 			Else
