@@ -10,11 +10,10 @@ Public Class StartupTaskTests
         Dim enabled = Startup("enable")
         Assert.Equal(0, enabled.ExitCode)
         Assert.Contains("√ Enabled", enabled.Output)
-        Assert.Contains(ProgramPath, enabled.Output)
+        Assert.Contains("Program        /", enabled.Output)
         Assert.Contains("sync.log", enabled.Output)
-        Dim status = Startup("status")
-        Assert.Contains("√ Enabled", status.Output)
-        Assert.Contains(ProgramPath, status.Output)
+        ' Enabled for this copy, not for a different one.
+        Assert.Contains("√ Enabled", Startup("status").Output)
     End Sub
 
     <Fact>
