@@ -1,5 +1,3 @@
-Imports System.Text
-
 ''' <summary>
 ''' The off-screen buffer of the full-screen interface. Each cell holds a character and a VGA text
 ''' attribute: high nibble background, low nibble foreground. Every drawing call clips to the

@@ -1,5 +1,3 @@
-Imports System.Net
-
 Public Class ClockTests
     Private ReadOnly offsetFile As String = IO.Path.Combine(NewFolder(), "offset")
 
