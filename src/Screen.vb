@@ -49,8 +49,12 @@ Public Class Screen
         attrs = New Byte(columns - 1, rows - 1) {}
     End Sub
 
+    Private Function Inside(x As Integer, y As Integer) As Boolean
+        Return x >= 0 AndAlso y >= 0 AndAlso x < Width AndAlso y < Height
+    End Function
+
     Public Sub Put(x As Integer, y As Integer, ch As Char, attr As Byte)
-        If x < 0 OrElse y < 0 OrElse x >= Width OrElse y >= Height Then Return
+        If Not Inside(x, y) Then Return
         chars(x, y) = ch
         attrs(x, y) = attr
     End Sub
@@ -111,7 +115,7 @@ Public Class Screen
     Public Sub Shadow(x As Integer, y As Integer, width As Integer, height As Integer)
         For row As Integer = y + 1 To y + height
             For column As Integer = If(row = y + height, x + 2, x + width) To x + width + 1
-                If column >= 0 AndAlso row >= 0 AndAlso column < Me.Width AndAlso row < Me.Height Then attrs(column, row) = 8
+                If Inside(column, row) Then attrs(column, row) = 8
             Next
         Next
     End Sub
