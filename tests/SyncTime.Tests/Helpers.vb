@@ -2,7 +2,10 @@
 Public Module Helpers
     Public ReadOnly ProgramPath As String = IO.Path.Combine(AppContext.BaseDirectory, "SyncTime")
     Public ReadOnly StubsFolder As String = FindStubs()
-    Public Const FakeTimeLibrary As String = "/usr/lib/x86_64-linux-gnu/faketime/libfaketime.so.1"
+    ''' <summary>libfaketime, in the folder of this machine's architecture (Debian's multiarch).</summary>
+    Public ReadOnly FakeTimeLibrary As String = (From folder In IO.Directory.GetDirectories("/usr/lib", "*-linux-gnu")
+                                                 Let library = IO.Path.Combine(folder, "faketime", "libfaketime.so.1")
+                                                 Where IO.File.Exists(library) Select library).First()
 
     Private Function FindStubs() As String
         Dim folder = AppContext.BaseDirectory
