@@ -234,7 +234,7 @@ Public Module Ui
 			If record.Kind = OutputKind.SectionStart Then
 				WriteCells(Desktop(1) & vga & Desktop(2 + rightSpace))
 			ElseIf line = "" Then
-				WriteCells(Desktop(3) & Darkened(contentWidth) & Desktop(rightSpace - 2 + 1))
+				WriteCells(Desktop(3) & Darkened(contentWidth) & Desktop(rightSpace))
 			Else
 				WriteCells(Desktop(1) & vga & Darkened(2) & Desktop(rightSpace))
 			End If
@@ -319,7 +319,9 @@ Public Module Ui
 			lines.Add(text)
 			Return lines
 		End If
-		' An indent of half the width or more would leave no room, so it is dropped.
+		' An indent of half the width or more would leave no room, so it is dropped; the
+		' text's own leading padding still holds no break point.
+		Dim leading = indent
 		If indent * 2 >= width Then indent = 0
 		Dim current As New StringBuilder
 		Dim column = 0
@@ -358,7 +360,7 @@ Public Module Ui
 				current.Append(text(index))
 				column += 1
 				' Spaces inside the indent are never break points.
-				If text(index) = " "c AndAlso column > indent Then
+				If text(index) = " "c AndAlso column > If(lines.Count = 0, leading, indent) Then
 					breakIndex = current.Length
 					breakWidth = column
 					activeBreak = active
