@@ -382,11 +382,11 @@ Public Module TerminalUi
         Next
         ' Max needs at least one item per menu. Shortcut defaults to "", so its length is always
         ' defined.
-        Dim labels = menu.Items.Max(Function(item) item.PlainLabel.Length)
-        Dim keys = menu.Items.Max(Function(item) item.Shortcut.Length)
+        Dim labelWidth = menu.Items.Max(Function(item) item.PlainLabel.Length)
+        Dim shortcutWidth = menu.Items.Max(Function(item) item.Shortcut.Length)
         ' Label, then shortcut plus 3 columns of gap, plus 4 for borders and margins. The Help
         ' menu: 15 + (2 + 3) + 4 = 24.
-        Dim width = labels + (If(keys > 0, keys + 3, 0)) + 4
+        Dim width = labelWidth + (If(shortcutWidth > 0, shortcutWidth + 3, 0)) + 4
         Dim height = menu.Items.Length + 2
         ' Shift left so the menu and two more columns stay on screen, but never past column 0.
         x = Math.Max(0, Math.Min(x, scr.Width - width - 2))
@@ -394,10 +394,10 @@ Public Module TerminalUi
         scr.Shadow(x, 1, width, height)
         For i = 0 To menu.Items.Length - 1
             Dim active = i = openMenuItem
-            Dim a = If(active, CByte(&H20), CByte(&H70))
-            scr.Fill(x + 1, 2 + i, width - 2, 1, " "c, a)
-            scr.PutHotkeyLabel(x + 2, 2 + i, menu.Items(i).Label, a, If(active, CByte(&H2E), CByte(&H74)))
-            scr.PutText(x + width - 2 - menu.Items(i).Shortcut.Length, 2 + i, menu.Items(i).Shortcut, a)
+            Dim attr = If(active, CByte(&H20), CByte(&H70))
+            scr.Fill(x + 1, 2 + i, width - 2, 1, " "c, attr)
+            scr.PutHotkeyLabel(x + 2, 2 + i, menu.Items(i).Label, attr, If(active, CByte(&H2E), CByte(&H74)))
+            scr.PutText(x + width - 2 - menu.Items(i).Shortcut.Length, 2 + i, menu.Items(i).Shortcut, attr)
         Next
     End Sub
 
@@ -468,39 +468,39 @@ Public Module TerminalUi
     Private Sub DrawStatusBox(x As Integer, y As Integer, width As Integer)
         ' Room for a value, which starts at x + 18. At width 66 it is 44, enough for the date with
         ' the offset.
-        Dim value = Math.Max(0, width - 22)
-        Dim clockFormat = If(value >= 26, "yyyy-MM-dd HH:mm:ss (zzz)",
-                          If(value >= 19, "yyyy-MM-dd HH:mm:ss", "HH:mm:ss"))
+        Dim valueWidth = Math.Max(0, width - 22)
+        Dim clockFormat = If(valueWidth >= 26, "yyyy-MM-dd HH:mm:ss (zzz)",
+                          If(valueWidth >= 19, "yyyy-MM-dd HH:mm:ss", "HH:mm:ss"))
         scr.Frame(x + 2, y, width - 4, 5, &H17, False, "", 0)
         scr.PutText(x + 4, y, " Status ", &H1F)
         scr.PutText(x + 4, y + 1, "System time", &H17)
-        scr.PutText(x + 18, y + 1, Fit(Date.Now.ToString(clockFormat), value), &H1F)
+        scr.PutText(x + 18, y + 1, Fit(Date.Now.ToString(clockFormat), valueWidth), &H1F)
         scr.PutText(x + 4, y + 2, "At startup", &H17)
         If startupEnabled Then
-            scr.PutText(x + 18, y + 2, Fit($"{ChrW(&H221A)} Enabled", value), &H1A)
+            scr.PutText(x + 18, y + 2, Fit($"{ChrW(&H221A)} Enabled", valueWidth), &H1A)
         Else
-            scr.PutText(x + 18, y + 2, Fit("Disabled", value), &H1F)
+            scr.PutText(x + 18, y + 2, Fit("Disabled", valueWidth), &H1F)
         End If
         scr.PutText(x + 4, y + 3, "Rights", &H17)
         Dim rights = If(Environment.IsPrivilegedProcess, "Administrator",
-            If(value >= 27, "Standard (asks when needed)", "Standard"))
-        scr.PutText(x + 18, y + 3, Fit(rights, value), &H1F)
+            If(valueWidth >= 27, "Standard (asks when needed)", "Standard"))
+        scr.PutText(x + 18, y + 3, Fit(rights, valueWidth), &H1F)
     End Sub
 
     Private Sub DrawMainItem(index As Integer, x As Integer, y As Integer, width As Integer)
         Dim item = mainItems(index)
         Dim selectedItem = index = selected
-        Dim a = If(selectedItem, CByte(&H30), CByte(&H1F))
-        scr.Fill(x + 2, y, width - 4, 1, " "c, a)
+        Dim attr = If(selectedItem, CByte(&H30), CByte(&H1F))
+        scr.Fill(x + 2, y, width - 4, 1, " "c, attr)
         ' The number matches the digit key that runs the item.
         scr.PutText(x + 3, y, $"{index + 1}", If(selectedItem, CByte(&H30), CByte(&H1E)))
-        scr.PutText(x + 6, y, Fit(item.PlainLabel, width - 8), a)
+        scr.PutText(x + 6, y, Fit(item.PlainLabel, width - 8), attr)
         If item.Command <> "" Then
             ' The command column starts at x + 28. Show "SyncTime --sync" if it fits, else the
             ' bare command, else nothing.
             Dim available = width - 31
-            Dim withTask = $"SyncTime {item.Command}"
-            Dim shown = If(withTask.Length <= available, withTask,
+            Dim fullCommand = $"SyncTime {item.Command}"
+            Dim shown = If(fullCommand.Length <= available, fullCommand,
                            If(item.Command.Length <= available, item.Command, ""))
             scr.PutText(x + 28, y, shown, If(selectedItem, CByte(&H30), CByte(&H17)))
         End If
@@ -587,12 +587,12 @@ Public Module TerminalUi
         Dim captionSeparately = inner >= percentText.Length + 6
         ' The caption gets its own space after the bar only if 6 bar cells remain. With inner 48
         ' the bar is 42 cells, and 50 % fills 21.
-        Dim ribbon = If(captionSeparately, inner - percentText.Length - 1, inner)
+        Dim barWidth = If(captionSeparately, inner - percentText.Length - 1, inner)
         ' Values over 100 fill the bar and no more.
-        Dim filled = CInt(Math.Floor(ribbon * Math.Min(100, percentage) / 100))
-        scr.Fill(x + 2, row, ribbon, 1, "░"c, &H78)
+        Dim filled = CInt(Math.Floor(barWidth * Math.Min(100, percentage) / 100))
+        scr.Fill(x + 2, row, barWidth, 1, "░"c, &H78)
         scr.Fill(x + 2, row, filled, 1, "█"c, &H71)
-        If captionSeparately Then scr.PutText(x + 2 + ribbon + 1, row, percentText, &H70)
+        If captionSeparately Then scr.PutText(x + 2 + barWidth + 1, row, percentText, &H70)
     End Sub
 
     Private Sub DrawAbout()
