@@ -115,7 +115,7 @@ Public Class Screen
     Public Sub Shadow(x As Integer, y As Integer, width As Integer, height As Integer)
         For row As Integer = y + 1 To y + height
             For column As Integer = If(row = y + height, x + 2, x + width) To x + width + 1
-                If Inside(column, row) Then attrs(column, row) = 8
+                If Inside(column, row) Then attrs(column, row) = &H8
             Next
         Next
     End Sub

@@ -189,10 +189,10 @@ Public Module Ui
 		' Values above 100 still draw a full bar, but the printed number is not capped.
 		Dim filled = CInt(Math.Floor(barWidth * Math.Min(100, percent) / 100))
 		Dim output As New StringBuilder(vbCr)
-		output.Append(Screen.GetSgr(112)).Append(" "c).Append(shownLabel).Append(" "c)
-		output.Append(Screen.GetSgr(113)).Append("█"c, filled)
-		output.Append(Screen.GetSgr(120)).Append("░"c, barWidth - filled)
-		output.Append(Screen.GetSgr(112)).Append(String.Format("{0,4:F0}% ", percent)).Append(Plain)
+		output.Append(Screen.GetSgr(&H70)).Append(" "c).Append(shownLabel).Append(" "c)
+		output.Append(Screen.GetSgr(&H71)).Append("█"c, filled)
+		output.Append(Screen.GetSgr(&H78)).Append("░"c, barWidth - filled)
+		output.Append(Screen.GetSgr(&H70)).Append(String.Format("{0,4:F0}% ", percent)).Append(Plain)
 		Write(output.ToString())
 		progressRowShown = True
 	End Sub
@@ -225,12 +225,12 @@ Public Module Ui
 				Return
 			End If
 			For Each piece In Wrap(record.Value, width - 2, 0)
-				WriteCells(Screen.ToVgaAnsi($" {piece}{New String(" "c, Math.Max(0, width - 1 - VisibleLength(piece)))}", 112))
+				WriteCells(Screen.ToVgaAnsi($" {piece}{New String(" "c, Math.Max(0, width - 1 - VisibleLength(piece)))}", &H70))
 			Next
 			Return
 		End If
 		For Each line As String In FormatRecord(record, contentWidth, True)
-			Dim vga = Screen.ToVgaAnsi(line, 31)
+			Dim vga = Screen.ToVgaAnsi(line, &H1F)
 			If record.Kind = OutputKind.SectionStart Then
 				WriteCells(Desktop(1) & vga & Desktop(2 + rightSpace))
 			ElseIf line = "" Then
@@ -242,11 +242,11 @@ Public Module Ui
 	End Sub
 
 	Private Function Desktop(count As Integer) As String
-		Return Screen.GetSgr(113) & New String("░"c, Math.Max(0, count))
+		Return Screen.GetSgr(&H71) & New String("░"c, Math.Max(0, count))
 	End Function
 
 	Private Function Darkened(count As Integer) As String
-		Return Screen.GetSgr(8) & New String("░"c, Math.Max(0, count))
+		Return Screen.GetSgr(&H8) & New String("░"c, Math.Max(0, count))
 	End Function
 
 	Private Sub WriteCells(cells As String)
