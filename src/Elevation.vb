@@ -128,13 +128,13 @@ Public Module Elevation
 
                 ' Everything the user needs to see is sent into the pipe as whole typed lines
                 ' as soon as it is reported; on the other end each one is shown again.
-                Ui.SetOutputSink(Sub([record])
+                Ui.SetOutputSink(Sub(record)
                                      ' Flushing each record shows lines in the user's window as
                                      ' they happen, not at exit.
                                      Try
-                                         writer.Write(CByte([record].Kind))
-                                         writer.Write([record].Label)
-                                         writer.Write([record].Value)
+                                         writer.Write(CByte(record.Kind))
+                                         writer.Write(record.Label)
+                                         writer.Write(record.Value)
                                          writer.Flush()
                                      Catch failure As IOException
                                          ' The user side vanished (window closed) - output no longer matters.

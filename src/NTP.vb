@@ -71,7 +71,7 @@ Public Module NtpClient
         ' unsynchronized.
         If stratum > 15 OrElse leapIndicator = 3 Then Throw New InvalidDataException("server is not synchronized")
 
-        For i As Integer = 0 To 7 Step 1
+        For i As Integer = 0 To 7
 
             If Not reply(24 + i) = request(40 + i) Then Throw New InvalidDataException("reply does not match the request")
         Next i

@@ -680,15 +680,15 @@ Public Module TerminalUi
         ''' </summary>
         Public Property LineCount As Integer
 
-        Public Sub Add([record] As OutputRecord)
-            records.Add([record])
+        Public Sub Add(record As OutputRecord)
+            records.Add(record)
         End Sub
 
         Public Function GetLines(width As Integer) As List(Of String)
             ' Records are only appended, so a changed count or width is enough to trigger a full
             ' rewrap.
             If width <> wrappedWidth OrElse records.Count <> wrappedRecords Then
-                wrapped = records.SelectMany(Function([record]) Ui.FormatRecord([record], width, False)).ToList()
+                wrapped = records.SelectMany(Function(record) Ui.FormatRecord(record, width, False)).ToList()
                 wrappedWidth = width
                 wrappedRecords = records.Count
             End If
